@@ -123,7 +123,7 @@ Public Class NotifyObj
     Private pPort As Integer = 443
     Private pKey As String = ""
     Private pGroups As New Collection
-    Private presult As Boolean = True
+    Private presult As Integer = -1
     Private pMsgType As MsgType = MsgType.Message
     Private pAlwaysVisible As Boolean = False
     Private pSoundBeep As Boolean = False
@@ -202,7 +202,7 @@ Public Class NotifyObj
     End Property
     Public ReadOnly Property SendResult() As Integer
         Get
-            Return getresult(presult)
+            Return presult
         End Get
     End Property
     Public Sub New(ByVal Address As String, ByVal key As String)
@@ -315,6 +315,7 @@ Public Class NotifyObj
                 Return False
             End If
         Catch ex As Exception
+            pAgentGroup.Clear()
             Return False
         Finally
             obj = Nothing
@@ -382,7 +383,7 @@ Public Class NotifyObj
                 obj.BroadcastFlags = 1
             End If
             presult = obj.Execute()
-            getresult(presult)
+            ret = getresult(presult)
             GC.ReRegisterForFinalize(obj)
             obj = Nothing
             GC.Collect()
@@ -408,7 +409,7 @@ Public Class NotifyObj
         Dim result2 As Integer
 
         result2 = result
-        Return CBool(result2)
+        Return result2 = -1 Or result2 = -4
     End Function
     ''' <summary>
     ''' Caption is cut to 40 characters and Message to 240, the same limits as the property setters.
@@ -434,9 +435,11 @@ Public Class NotifyObj
             Return pMsgType
         End Get
         Set(ByVal Value As MsgType)
-            If NotifyVer < 1 Then
+            If NotifyVer < 2 Then
                 If Value = MsgType.News Or Value = MsgType.Technical Then
                     pMsgType = MsgType.Message
+                Else
+                    pMsgType = Value
                 End If
             Else
                 pMsgType = Value

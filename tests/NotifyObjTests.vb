@@ -34,6 +34,8 @@ Public Class NotifyObjTests
         Assert.Equal({"Lunch", "Lunch is ready", "Sales", "64", "3"},
                      {Sent("Caption"), Sent("Text"), Sent("Dept"), Sent("Flags"), Sent("Reached")})
         Assert.False(Sent.ContainsKey("Operator"))
+        Notify.SendMessage("Lunch", "Lunch is ready", "Nobody")
+        Assert.Equal(-4, Notify.SendResult)
     End Sub
 
     <Fact>
@@ -129,7 +131,7 @@ Public Class NotifyObjTests
     Public Sub AWrongKeyReadsNoGroupAndFailsTheSend()
         Dim Notify As New NotifyObj("127.0.0.1", "wrong", Gateway.Port)
         Assert.Equal(0, Notify.Groups.Count)
-        Assert.True(Notify.SendMessage("Caption", "Text", "Sales"))
+        Assert.False(Notify.SendMessage("Caption", "Text", "Sales"))
         Assert.Equal(0, Notify.SendResult)
         Assert.Empty(Gateway.Received)
     End Sub
