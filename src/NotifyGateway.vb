@@ -12,12 +12,10 @@ Public Class DeptCollection
             Exit Sub
         End If
         Dim D As Dept
-        Dim aDept As Dept
         Dim i As Integer
         Dim agentcount As Integer
         List.Add(AG)
         'Add the All-Group (totals)
-        aDept = New Dept("-1", 0)
         agentcount = 0
         i = getallInx()
         If i > -1 Then
@@ -272,7 +270,6 @@ Public Class NotifyObj
         Dim ret As Boolean = True
         Dim retstr As String
         Dim tmpstr() As String
-        Dim deptlist As ArrayList
         Dim arrstr() As String
         ' Both the address and the key are required. Without them the group list stays empty.
         If pAddress = "" Then Return False
@@ -301,7 +298,6 @@ Public Class NotifyObj
                 GC.WaitForPendingFinalizers()
                 tmpstr = retstr.Split(New [Char]() {ControlChars.Lf})
                 For Each retstr In tmpstr
-                    deptlist = New ArrayList
                     arrstr = retstr.Split(New [Char]() {"|"c})
                     If arrstr.Length > 1 Then
                         ' Each reply line is "name|count", and lines with fewer than two fields
