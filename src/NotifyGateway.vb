@@ -347,7 +347,7 @@ Public Class NotifyObj
         End If
         If NotifyVer > 1 Then FlagTot = FlagTot + &H1000
         FlagTot = FlagTot + pMsgType
-        Return CLng(FlagTot.ToString)
+        Return FlagTot
     End Function
     Private Function doSend(ByVal Caption As String, ByVal Message As String, ByVal Group As String) As Boolean
         Dim Flags As Long
@@ -402,10 +402,7 @@ Public Class NotifyObj
 
         ' Any other result: Error
 
-        Dim result2 As Integer
-
-        result2 = result
-        Return result2 = -1 Or result2 = -4
+        Return result = -1 Or result = -4
     End Function
     ''' <summary>
     ''' Caption is cut to 40 characters and Message to 240, the same limits as the property setters.
