@@ -126,7 +126,7 @@ Public Class NotifyObj
     Private pAlwaysVisible As Boolean = False
     Private pSoundBeep As Boolean = False
     Private pUsetimeout As Boolean = False
-    Private pTimeout As Integer = pTimeout
+    Private pTimeout As Integer = 0
     Private pAgentGroup As New DeptCollection
     Private pGroupsRead As Boolean = False
     Private pOperator As String
